@@ -18,7 +18,7 @@ Public Class Application
     Public Sub InitializeComponent()
         If Not _contentLoaded Then
             _contentLoaded = True
-            Me.StartupUri = New System.Uri("SnapshotLibrary.xaml", System.UriKind.Relative)
+            Me.StartupUri = New System.Uri("Snapshot/MainWindow.xaml", System.UriKind.Relative)
             Dim resourceLocater As System.Uri = New System.Uri("/Aspect001;component/applicationmain.xaml", System.UriKind.Relative)
             Call System.Windows.Application.LoadComponent(Me, resourceLocater)
         End If
