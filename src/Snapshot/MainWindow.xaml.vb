@@ -149,8 +149,6 @@ Public Class MainWindow
             BtnStart.IsEnabled = True
 
         End If
-        oSnapshotWindow = New SnapshotWindow(DECPassword, UnderLoc, UndoneLoc, ActiveLoc, waittimeW, CStr(Label6.Content))
-        oSnapshotWindow.isDone = True
 
         Dim myWord As String = LblMac.Content.ToString
         Dim b() As String = myWord.Split(Environment.NewLine)
@@ -201,6 +199,8 @@ Public Class MainWindow
                 End If
             End If
         Next
+        oSnapshotWindow = New SnapshotWindow(DECPassword, UnderLoc, UndoneLoc, ActiveLoc, waittimeW, CStr(Label6.Content))
+        oSnapshotWindow.isDone = True
 
 
         If waittime = "1976" Then
@@ -277,7 +277,7 @@ Public Class MainWindow
                     lblFile.Content = currentAspect.AspectCategory.Name & " : " & (aspectIndexes(currentAspectCategoryName) + 1).ToString & "/" & AllAspectsCount & " : " & CType(Obj, Afw.Interop.ABBObjectAutomationInterfaces.IABBObject).Name(Type.Missing) & ":" & currentAspect.Name
 
                 Else
-                    aspectIndexes(currentAspectCategoryName) = 0
+                    aspectIndexes(currentAspectCategoryName) = Int32.MaxValue
                     GetAllAspects()
                     If Not (currentAspectCategoryName = "") Then
                         aspectIndexes(currentAspectCategoryName) = aspectIndexes(currentAspectCategoryName) + 1
