@@ -25,8 +25,6 @@ Namespace AfwDynamicGraphics
         Inherits UserControl
         Implements IDisposable
 
-        Private host As IViewPanelHost
-
         Public Sub New(ByVal context As SystemAccessAdapter, ByVal mode As OperationalMode, ByVal elementId As Object, ByVal message As DisplayMessage)
             Me.Context = context
         End Sub
@@ -37,8 +35,8 @@ Namespace AfwDynamicGraphics
         Public Sub ActionTopOfTabs()
         End Sub
 
+        ''' <summary>The stand-in asks nothing of its host.</summary>
         Public Sub SetHost(ByVal host As IViewPanelHost)
-            Me.host = host
         End Sub
 
         Public Sub Resize(ByVal size As Size)
@@ -47,7 +45,6 @@ Namespace AfwDynamicGraphics
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            host = Nothing
         End Sub
     End Class
 
