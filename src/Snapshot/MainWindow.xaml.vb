@@ -168,9 +168,9 @@ Public Class MainWindow
             If ChecN = "##" Then
                 If a.Trim().EndsWith("""") Or a.Trim().EndsWith("<rdf:li>") Or a.Trim().EndsWith("</rdf:li>") Or a.Trim().EndsWith("</Value>") Or a.Trim().EndsWith("</value>") Or a.Trim().EndsWith("</VALUE>") Then
                     If a.TrimStart().StartsWith("Snapshot") Then
-                        Aspects.Add(a.TrimStart().Substring(10, 4).Trim(), a.Substring(a.Length - 1).Trim())
+                        Aspects.Add(a.TrimStart().Substring(10, 4).Trim(), a.Trim().Substring(a.Trim().LastIndexOfAny({""""c, "<"c})))
                     Else
-                        Aspects.Add(a.Substring(1, 4).Trim(), a.Substring(a.Length - 1).Trim())
+                        Aspects.Add(a.Substring(1, 4).Trim(), a.Trim().Substring(a.Trim().LastIndexOfAny({""""c, "<"c})))
                     End If
                 End If
             End If
@@ -341,8 +341,8 @@ Public Class MainWindow
                         categoryAspects.IncludeInheritedAspects(False)
                     End If
                     LblMac.Content = (LblMac.Content & Environment.NewLine & objSystem.AspectCategories(aspectCateg).Name.PadRight(40) & " : " & categoryAspects.Count.ToString)
-                    If categoryAspects.Count > 1 Then
-                        aspectIndexes.Add(aspectCateg, 0)
+                    If categoryAspects.Count > 0 Then
+                        aspectIndexes.Add(aspectCateg, -1)
                     End If
                 Catch ex As Exception
 
@@ -388,7 +388,7 @@ Public Class MainWindow
             Next
             For Each Name As String In Aspects.Keys
                 If aspectIndexes.ContainsKey(Name) Then
-                    aspectIndexes(Name) = 0
+                    aspectIndexes(Name) = -1
                 End If
             Next
         End If
