@@ -110,7 +110,7 @@ Namespace Snapshot
                 ' When this check passes, both files are renamed to drop the "AssystInfo" prefix
                 ' before the display is reported as changed. A later check of the same name then
                 ' finds them missing.
-                If ((txt.Substring(3, modificationTimeString.Length) = modificationTimeString) <> 0) Then
+                If (txt.StartsWith(modificationTimeString)) Then
 
                     File.Move(fileCheck, fileCheck.Replace(RootPath + "AssystInfo", RootPath))
                     File.Move(fileCheck_SpectSnap, fileCheck_SpectSnap.Replace(RootPathSnapshot + "AssystInfo", RootPathSnapshot))
@@ -236,7 +236,7 @@ Namespace Snapshot
                 ' The height check runs last, so it overrides the width result whenever the scaled
                 ' height exceeds the screen height less 300.
                 If (myElement.Height * ZoomRatio > (ScreenHeight - 300)) Then
-                    ZoomRatio = ScreenHeight / myElement.Height
+                    ZoomRatio = (ScreenHeight - 300) / myElement.Height
                 End If
 
                 ' The canvas is larger than the scaled display by 108 units across and 116 units
@@ -539,9 +539,8 @@ Namespace Snapshot
                         ' force measure / arrange in case these are normally carried out by control's parent in app
                         ' (not in this simple sample)
                         viewbox.Measure(New Size(LimitLoweLimitGaugeWidth, LimitUpperLimitGaugeWidth))
-                        ' The visual is arranged at the gauge offset (124, 132) rather than at the
-                        ' origin.
-                        viewbox.Arrange(New Rect(gaugeLeft, gaugeTop, LimitLoweLimitGaugeWidth, LimitUpperLimitGaugeWidth))
+                        ' The visual is arranged at the origin, so it fills the bitmap.
+                        viewbox.Arrange(New Rect(0, 0, LimitLoweLimitGaugeWidth, LimitUpperLimitGaugeWidth))
                         viewbox.UpdateLayout()
                         renderTarget.Render(viewbox)
 
@@ -634,14 +633,14 @@ Namespace Snapshot
                 fileName = RootPathSnapshot + fileName
 
                 ' FileMode.Create overwrites an existing image of the same name.
-                Dim stream As FileStream = New FileStream(fileName, FileMode.Create)
-                ' Save the image to the stream
-                jpgEncoder.Frames.Add(BitmapFrame.Create(imageToSave))
-                jpgEncoder.Save(stream)
-                ' Close and dispose the stream.
-                stream.Close()
-                stream.Dispose()
-                stream = Nothing
+                Using stream As FileStream = New FileStream(fileName, FileMode.Create)
+                    ' Save the image to the stream
+                    jpgEncoder.Frames.Add(BitmapFrame.Create(imageToSave))
+                    jpgEncoder.Save(stream)
+                    ' Close and dispose the stream.
+                    stream.Close()
+                    stream.Dispose()
+                End Using
 
             Catch ex As Exception
             End Try
