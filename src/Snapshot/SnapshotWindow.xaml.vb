@@ -257,8 +257,8 @@ Namespace Snapshot
                 PrecisionRatio = MyPrecision / ZoomRatio
 
                 ZoomRatio *= PrecisionRatio
-                gaugeLeft = 124
-                gaugeTop = 132
+                gaugeLeft = 0
+                gaugeTop = 0
 
                 Dim ii As Integer
                 ii = 5
@@ -539,8 +539,9 @@ Namespace Snapshot
                         ' force measure / arrange in case these are normally carried out by control's parent in app
                         ' (not in this simple sample)
                         viewbox.Measure(New Size(LimitLoweLimitGaugeWidth, LimitUpperLimitGaugeWidth))
-                        ' The visual is arranged at the origin, so it fills the bitmap.
-                        viewbox.Arrange(New Rect(0, 0, LimitLoweLimitGaugeWidth, LimitUpperLimitGaugeWidth))
+                        ' The visual is arranged at the gauge offset, the bitmap's origin, so it
+                        ' fills the bitmap.
+                        viewbox.Arrange(New Rect(gaugeLeft, gaugeTop, LimitLoweLimitGaugeWidth, LimitUpperLimitGaugeWidth))
                         viewbox.UpdateLayout()
                         renderTarget.Render(viewbox)
 
