@@ -214,8 +214,8 @@ Namespace Snapshot
                 ' disposed above.
                 myElementStorage = New ABB.xA.ProcessGraphics.GDLSupport.ElementStorage(objectManager)
                 myElement = TryCast(myElementStorage.GetElement(currentAspect), ABB.xA.ProcessGraphics.Design.Element)
-                Dim ScreenWidth = Encryption.DisplayInfo.Desktop.Screen.Bounds.Width
-                Dim ScreenHeight As Integer = Encryption.DisplayInfo.Desktop.Screen.Bounds.Height
+                Dim ScreenWidth = My.Computer.Screen.Bounds.Width
+                Dim ScreenHeight As Integer = My.Computer.Screen.Bounds.Height
 
 
                 ZoomRatio = 1
