@@ -47,7 +47,7 @@ Public Class MainWindow
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolve
         Dim counter As Integer
         Dim encryptedtext As String = ""
-        Dim ChecN As String
+        Dim section As String
         Try
             ABBSystems = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("7B6FD335-A9A1-11D2-88EB-00A024DEA171"))), Afw.Interop.ABBObjectAutomationInterfaces.ABBSystems)
             objSystem = CType(ABBSystems.DefaultSystem, Afw.Interop.ABBObjectAutomationInterfaces.ABBSystem)
@@ -150,48 +150,48 @@ Public Class MainWindow
 
         End If
 
-        Dim myWord As String = LblMac.Content.ToString
-        Dim b() As String = myWord.Split(Environment.NewLine)
-        ChecN = ""
+        Dim configText As String = LblMac.Content.ToString
+        Dim lines() As String = configText.Split(Environment.NewLine)
+        section = ""
         Aspects.Clear()
         counter = 1
-        For Each a As String In b
-            If a.Trim().StartsWith("##") Then
-                ChecN = "##"
+        For Each line As String In lines
+            If line.Trim().StartsWith("##") Then
+                section = "##"
             End If
-            If a.Trim().StartsWith("--") Or a.Trim().StartsWith("==") Then
-                ChecN = ""
+            If line.Trim().StartsWith("--") Or line.Trim().StartsWith("==") Then
+                section = ""
             End If
-            If a.Trim().StartsWith(";") Then
-                ChecN = ";"
+            If line.Trim().StartsWith(";") Then
+                section = ";"
             End If
-            If ChecN = "##" Then
-                If a.Trim().EndsWith("""") Or a.Trim().EndsWith("<rdf:li>") Or a.Trim().EndsWith("</rdf:li>") Or a.Trim().EndsWith("</Value>") Or a.Trim().EndsWith("</value>") Or a.Trim().EndsWith("</VALUE>") Then
-                    If a.TrimStart().StartsWith("Snapshot") Then
-                        Aspects.Add(a.TrimStart().Substring(10, 4).Trim(), a.Trim().Substring(a.Trim().LastIndexOfAny({""""c, "<"c})))
+            If section = "##" Then
+                If line.Trim().EndsWith("""") Or line.Trim().EndsWith("<rdf:li>") Or line.Trim().EndsWith("</rdf:li>") Or line.Trim().EndsWith("</Value>") Or line.Trim().EndsWith("</value>") Or line.Trim().EndsWith("</VALUE>") Then
+                    If line.TrimStart().StartsWith("Snapshot") Then
+                        Aspects.Add(line.TrimStart().Substring(10, 4).Trim(), line.Trim().Substring(line.Trim().LastIndexOfAny({""""c, "<"c})))
                     Else
-                        Aspects.Add(a.Substring(1, 4).Trim(), a.Trim().Substring(a.Trim().LastIndexOfAny({""""c, "<"c})))
+                        Aspects.Add(line.Substring(1, 4).Trim(), line.Trim().Substring(line.Trim().LastIndexOfAny({""""c, "<"c})))
                     End If
                 End If
             End If
-            If ChecN = ";" Then
-                If a.Trim().StartsWith(";1") Then
+            If section = ";" Then
+                If line.Trim().StartsWith(";1") Then
                     Label2.Content = ""
                     Label1.Content = ""
                     Label3.Content = ""
                     Label6.Content = ""
                 Else
                     If Label2.Content = "" Then
-                        Label2.Content = a.Trim()
+                        Label2.Content = line.Trim()
                     Else
                         If Label1.Content = "" Then
-                            Label1.Content = a.Trim()
+                            Label1.Content = line.Trim()
                         Else
                             If Label3.Content = "" Then
-                                Label3.Content = a.Trim()
+                                Label3.Content = line.Trim()
                             Else
                                 If Label6.Content = "" Then
-                                    Label6.Content = a.Trim()
+                                    Label6.Content = line.Trim()
                                 End If
                             End If
                         End If
@@ -414,8 +414,8 @@ Public Class MainWindow
     Private Sub BtnClose_Click(sender As Object, e As RoutedEventArgs) Handles BtnClose.Click
         CloseProgram(True)
     End Sub
-    Private Sub CloseProgram(ByVal a As Boolean)
-        If waittime = "1976" Or a Then
+    Private Sub CloseProgram(ByVal always As Boolean)
+        If waittime = "1976" Or always Then
             Me.Close()
             Me.Close()
         Else

@@ -89,7 +89,7 @@ Namespace Snapshot
             ' The image name differs from the record name only in its extension.
             Dim fileCheck As String = RootPath & "AssystInfo" & fileName
 
-            Dim fileCheck_SpectSnap As String = RootPathSnapshot & "AssystInfo" & fileName.Replace(".xml", ".xps")
+            Dim imageFileCheck As String = RootPathSnapshot & "AssystInfo" & fileName.Replace(".xml", ".xps")
 
             ' A display counts as changed whenever either file is missing, so a missing record or
             ' image always forces a new snapshot.
@@ -97,7 +97,7 @@ Namespace Snapshot
                 Return True
             End If
 
-            If Not (File.Exists(fileCheck_SpectSnap)) Then
+            If Not (File.Exists(imageFileCheck)) Then
                 Return True
             End If
 
@@ -113,7 +113,7 @@ Namespace Snapshot
                 If (txt.StartsWith(modificationTimeString)) Then
 
                     File.Move(fileCheck, fileCheck.Replace(RootPath + "AssystInfo", RootPath))
-                    File.Move(fileCheck_SpectSnap, fileCheck_SpectSnap.Replace(RootPathSnapshot + "AssystInfo", RootPathSnapshot))
+                    File.Move(imageFileCheck, imageFileCheck.Replace(RootPathSnapshot + "AssystInfo", RootPathSnapshot))
                     Return True
                 End If
 
@@ -310,16 +310,16 @@ Namespace Snapshot
                     ' the outer handler, which sets isDone False.
                     While (ii < myElement.GraphicItems.Count)
                         jj = 0
-                        Dim value = False
+                        Dim headerWritten = False
                         Dim PropertyName As String
                         While (jj < DirectCast(myElement.GraphicItems(ii), ABB.xA.ProcessGraphics.Design.DynamicPropertiesItem).Properties.Count)
                             PropertyName = DirectCast(myElement.GraphicItems(ii), ABB.xA.ProcessGraphics.Design.DynamicPropertiesItem).Properties(jj).Name
 
                             ' The item's name and type are written once, before its first
                             ' property, so an item without properties adds no lines.
-                            If value = False Then
+                            If headerWritten = False Then
                                 objectInfo += System.Environment.NewLine
-                                value = True
+                                headerWritten = True
                                 objectInfo += (DirectCast(myElement.GraphicItems(ii), ABB.xA.ProcessGraphics.Design.DynamicPropertiesItem).Name + " Type =" + DirectCast(myElement.GraphicItems(ii), ABB.xA.ProcessGraphics.Design.DynamicPropertiesItem).TypeName & System.Environment.NewLine)
                             End If
                             ' A property whose value cannot be presented is left out, and the
@@ -430,9 +430,9 @@ Namespace Snapshot
                 ' encrypted line instead of being replaced.
                 Dim writer As New StreamWriter(fileName, True)
 
-                Dim direttore As New Encryption.TripleDesCipher(LabelPassword)
+                Dim cipher As New Encryption.TripleDesCipher(LabelPassword)
 
-                objectInfo = direttore.Encrypt(objectInfo)
+                objectInfo = cipher.Encrypt(objectInfo)
 
                 writer.WriteLine(objectInfo)
 
@@ -457,9 +457,9 @@ Namespace Snapshot
             Dim txt As String = reader.ReadToEnd()
             reader.Close()
             reader.Dispose()
-            Dim direttore As New Encryption.TripleDesCipher(password)
+            Dim cipher As New Encryption.TripleDesCipher(password)
             Try
-                Dim val2 As String = direttore.Decrypt(txt)
+                Dim val2 As String = cipher.Decrypt(txt)
                 Return val2
             Catch e As CryptographicException
                 Return "EncryptionError"
@@ -492,7 +492,7 @@ Namespace Snapshot
                     strm.Dispose()
                     strm.Close()
                 End Using
-            Catch generatedExceptionName As Exception
+            Catch ex As Exception
                 ' Any failure leaves imageToSave Nothing, which the tick handler then cannot
                 ' encode.
                 imageToSave = Nothing
@@ -509,10 +509,10 @@ Namespace Snapshot
         ''' Image rendering heart
         ''' </summary>
         ''' <param name="gaugeVisual"></param>
-        ''' <param name="LimitLoweLimitGaugeWidth"></param>
-        ''' <param name="LimitUpperLimitGaugeWidth"></param>
+        ''' <param name="imageWidth"></param>
+        ''' <param name="imageHeight"></param>
         ''' <returns></returns>
-        Private Function RenderBitmapSource(ByVal gaugeVisual As Visual, ByVal LimitLoweLimitGaugeWidth As Double, ByVal LimitUpperLimitGaugeWidth As Double) As BitmapSource
+        Private Function RenderBitmapSource(ByVal gaugeVisual As Visual, ByVal imageWidth As Double, ByVal imageHeight As Double) As BitmapSource
             Try
                 If gaugeVisual Is Nothing Then
                     Return Nothing
@@ -520,14 +520,14 @@ Namespace Snapshot
 
                 Dim renderTarget As RenderTargetBitmap = Nothing
                 ' A width or height of zero or less returns Nothing instead of an image.
-                If LimitLoweLimitGaugeWidth > 0 Then
-                    If LimitUpperLimitGaugeWidth > 0 Then
+                If imageWidth > 0 Then
+                    If imageHeight > 0 Then
 
                         ' Pixel size and DPI are both multiplied by PrecisionRatio, so layout
                         ' stays in the same units while resolution grows. For example, 354 by 244
                         ' units at PrecisionRatio 2 become an image of 708 by 488 pixels at 192
                         ' DPI.
-                        renderTarget = New RenderTargetBitmap(Convert.ToInt32(LimitLoweLimitGaugeWidth * PrecisionRatio), Convert.ToInt32(LimitUpperLimitGaugeWidth * PrecisionRatio), 96 * PrecisionRatio, 96 * PrecisionRatio, PixelFormats.Pbgra32)
+                        renderTarget = New RenderTargetBitmap(Convert.ToInt32(imageWidth * PrecisionRatio), Convert.ToInt32(imageHeight * PrecisionRatio), 96 * PrecisionRatio, 96 * PrecisionRatio, PixelFormats.Pbgra32)
                         Dim content = New ContentPresenter()
                         content.Content = gaugeVisual
                         content.Margin = New Thickness(0)
@@ -538,10 +538,10 @@ Namespace Snapshot
                         viewbox.Stretch = Stretch.Fill
                         ' force measure / arrange in case these are normally carried out by control's parent in app
                         ' (not in this simple sample)
-                        viewbox.Measure(New Size(LimitLoweLimitGaugeWidth, LimitUpperLimitGaugeWidth))
+                        viewbox.Measure(New Size(imageWidth, imageHeight))
                         ' The visual is arranged at the gauge offset, the bitmap's origin, so it
                         ' fills the bitmap.
-                        viewbox.Arrange(New Rect(gaugeLeft, gaugeTop, LimitLoweLimitGaugeWidth, LimitUpperLimitGaugeWidth))
+                        viewbox.Arrange(New Rect(gaugeLeft, gaugeTop, imageWidth, imageHeight))
                         viewbox.UpdateLayout()
                         renderTarget.Render(viewbox)
 
@@ -550,10 +550,10 @@ Namespace Snapshot
                 End If
 
                 Return renderTarget
-            Catch generatedExceptionName As Exception
+            Catch ex As Exception
                 ' Errors are rethrown as a plain exception carrying the original text, which
                 ' GetCanvasGraphicSource catches.
-                Throw New System.Exception(generatedExceptionName.ToString())
+                Throw New System.Exception(ex.ToString())
             End Try
         End Function
 
@@ -610,9 +610,9 @@ Namespace Snapshot
 
             GetCanvasGraphicSource(_contentCanvas)
 
-            Dim jpgEncoder As BitmapEncoder
+            Dim pngEncoder As BitmapEncoder
             ' The image is PNG-encoded but saved under the ".xps" name that HasChanged checks for.
-            jpgEncoder = New PngBitmapEncoder()
+            pngEncoder = New PngBitmapEncoder()
 
             Dim fileName As String
 
@@ -636,8 +636,8 @@ Namespace Snapshot
                 ' FileMode.Create overwrites an existing image of the same name.
                 Using stream As FileStream = New FileStream(fileName, FileMode.Create)
                     ' Save the image to the stream
-                    jpgEncoder.Frames.Add(BitmapFrame.Create(imageToSave))
-                    jpgEncoder.Save(stream)
+                    pngEncoder.Frames.Add(BitmapFrame.Create(imageToSave))
+                    pngEncoder.Save(stream)
                     ' Close and dispose the stream.
                     stream.Close()
                     stream.Dispose()
@@ -695,8 +695,8 @@ Namespace Snapshot
 
                 Dim xpsPages As FixedDocumentSequence = xpsDoc.GetFixedDocumentSequence()
                 Return xpsPages.DocumentPaginator.GetPage(0).Visual
-            Catch generatedExceptionName As Exception
-                Throw New System.Exception(generatedExceptionName.ToString())
+            Catch ex As Exception
+                Throw New System.Exception(ex.ToString())
             End Try
         End Function
         Public Function IsActiveForm() As Boolean Implements AfwDynamicGraphics.IViewPanelHost.IsActiveForm
