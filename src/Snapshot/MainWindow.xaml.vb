@@ -76,7 +76,7 @@ Public Class MainWindow
         End If
 
         If Not System.IO.Directory.Exists(FileLoc) Then
-            Dim res As MessageBoxResult = MessageBox.Show("Directory does not exist : " & FileLoc)
+            MessageBox.Show("Directory does not exist : " & FileLoc)
             Me.Close()
             Exit Sub
         End If
@@ -90,27 +90,22 @@ Public Class MainWindow
         objectManager = AspectObjects.ObjectManagerFactory.CreateObjectManager(System800xA.GetCurrent())
         Try
             If Not System.IO.Directory.Exists(UnderLoc) Then
-                Dim dircreated As System.IO.DirectoryInfo
-                dircreated = System.IO.Directory.CreateDirectory(UnderLoc)
+                System.IO.Directory.CreateDirectory(UnderLoc)
             End If
 
             If Not System.IO.Directory.Exists(UndoneLoc) Then
-                Dim dircreated As System.IO.DirectoryInfo
-                dircreated = System.IO.Directory.CreateDirectory(UndoneLoc)
+                System.IO.Directory.CreateDirectory(UndoneLoc)
             End If
 
             If Not System.IO.Directory.Exists(ActiveLoc) Then
-                Dim dircreated As System.IO.DirectoryInfo
-                dircreated = System.IO.Directory.CreateDirectory(ActiveLoc)
+                System.IO.Directory.CreateDirectory(ActiveLoc)
             End If
 
             If Not System.IO.Directory.Exists(UnderLoc & "Done\") Then
-                Dim dircreated As System.IO.DirectoryInfo
-                dircreated = System.IO.Directory.CreateDirectory(UnderLoc & "Done\")
+                System.IO.Directory.CreateDirectory(UnderLoc & "Done\")
             End If
             If Not System.IO.Directory.Exists(UndoneLoc & "Done\") Then
-                Dim dircreated As System.IO.DirectoryInfo
-                dircreated = System.IO.Directory.CreateDirectory(UndoneLoc & "Done\")
+                System.IO.Directory.CreateDirectory(UndoneLoc & "Done\")
             End If
 
             macAddress = CType(getMacAddress(), ArrayList)
@@ -140,7 +135,7 @@ Public Class MainWindow
 
 
         Catch ex As Exception
-            Dim res As MessageBoxResult = MessageBox.Show(ex.Message)
+            MessageBox.Show(ex.Message)
         End Try
         If LblMac.Content = "" Then
 
@@ -154,7 +149,6 @@ Public Class MainWindow
         Dim lines() As String = configText.Split(Environment.NewLine)
         section = ""
         Aspects.Clear()
-        counter = 1
         For Each line As String In lines
             If line.Trim().StartsWith("##") Then
                 section = "##"
@@ -214,8 +208,7 @@ Public Class MainWindow
             End If
         End If
 
-        Dim tt As Boolean
-        tt = oSnapshotWindow.Activate
+        oSnapshotWindow.Activate()
         oSnapshotWindow.Show()
 
 
@@ -354,7 +347,7 @@ Public Class MainWindow
         End If
     End Sub
     Private Sub FastStartClicked()
-        AutoRun = AutoRun = False
+        AutoRun = Not AutoRun
         EnableFast()
         Dim renameF As String
 
@@ -371,7 +364,7 @@ Public Class MainWindow
                 Try
                     System.IO.File.Move(aFile, renameF)
                 Catch ex As Exception
-                    Dim res As MessageBoxResult = MessageBox.Show(aFile & " File(s) is in Use, close the file first.")
+                    MessageBox.Show(aFile & " File(s) is in Use, close the file first.")
                 End Try
             Next
             f = System.IO.Directory.GetFiles(UndoneLoc)
@@ -448,7 +441,7 @@ Public Class MainWindow
     Private Function AssemblyResolve(sender As Object, args As ResolveEventArgs) As System.Reflection.Assembly
         Try
 
-            Dim name As String = args.Name.Split(Chr(44))(0)
+            Dim name As String = args.Name.Split(","c)(0)
 
             If name.StartsWith("ABB.xA") Then
                 Return Nothing
@@ -518,8 +511,7 @@ Public Class MainWindow
             Next
 
         Else
-            Dim dircreated As System.IO.DirectoryInfo
-            dircreated = System.IO.Directory.CreateDirectory(DecryptLoc)
+            System.IO.Directory.CreateDirectory(DecryptLoc)
 
         End If
         Dim ff2 As String()
@@ -534,7 +526,7 @@ Public Class MainWindow
             objStreamWriter.Dispose()
         Next
         Me.Cursor = Nothing
-        Dim res As MessageBoxResult = MessageBox.Show("Getting Details for Under Snapshot (these Details will be on the generated XML file)")
+        MessageBox.Show("Getting Details for Under Snapshot (these Details will be on the generated XML file)")
 
     End Sub
 

@@ -159,11 +159,9 @@ Namespace Snapshot
                 Return
             End If
 
-            myAspectRef = Nothing
             myAspectRef = New ABB.xA.Core.AspectRef(myAspect.[Object].id, myAspect.id)
 
             'Get object and aspect
-            currentAspect = Nothing
 
             _contentCanvas.Children.Clear()
             currentAspect = objectManager.AspectObjectsOperations.GetAspect(myAspectRef.ObjectId, myAspectRef.AspectId)
@@ -195,7 +193,7 @@ Namespace Snapshot
                 mySystemAccess = New SystemAccessAdapter(objectManager.Context, currentAspect.Id, OperationalMode.Design, Nothing)
 
             Catch ex As Exception
-                Dim res As MessageBoxResult = MessageBox.Show("Error: ")
+                MessageBox.Show("Error: ")
                 Return
             End Try
 
@@ -261,7 +259,6 @@ Namespace Snapshot
                 gaugeTop = 0
 
                 Dim ii As Integer
-                ii = 5
 
                 ' The record's first line must start with "ModificationTime:" because HasChanged
                 ' compares against this text.
@@ -381,28 +378,24 @@ Namespace Snapshot
                         GaugeViewer.MaxWidth = assystWidth
                         GaugeViewer.MaxHeight = gaugeHeight
                         GaugeViewer.Background = Brushes.LightGray
-                        Dim enumerator As IEnumerator = GaugeViewer.GetLocalValueEnumerator()
-                        While enumerator.MoveNext()
-                            Dim entry As Object = enumerator.Current
-                        End While
                         _contentCanvas.Children.Clear()
-                        Dim i As Integer = _contentCanvas.Children.Add(GaugeViewer)
+                        _contentCanvas.Children.Add(GaugeViewer)
                         Canvas.SetLeft(GaugeViewer, 0)
                         Canvas.SetTop(GaugeViewer, 0)
 
                         ' The caption is added only when the scaled width exceeds 110 units. It
                         ' sits in the 44-unit bar directly below the display.
-                        If (assystWidth > 110) Then
+                        If (assystWidth > MinimumGraphicWidth) Then
                             Dim versionLabel As Label = New Label()
                             versionLabel.Background = Brushes.Transparent
                             versionLabel.Padding = New Thickness(0)
                             versionLabel.FontSize = 16
-                            versionLabel.Height = 44
+                            versionLabel.Height = BarHeight
                             versionLabel.Foreground = Brushes.Blue
                             versionLabel.Content = "FAT_STAT compliant Version " + emailAddress
                             Canvas.SetLeft(versionLabel, 0)
                             Canvas.SetTop(versionLabel, gaugeHeight)
-                            i = _contentCanvas.Children.Add(versionLabel)
+                            _contentCanvas.Children.Add(versionLabel)
 
                         End If
 
@@ -410,7 +403,7 @@ Namespace Snapshot
                         ' the 44-unit caption bar and the width gains 54 units. A 300 by 200
                         ' display at zoom 1 renders as 354 by 244. The height grows even when no
                         ' caption was added.
-                        gaugeHeight += 44
+                        gaugeHeight += BarHeight
                         assystWidth += 54
 
                         ' Create a new timer that will fire every 5 seconds
@@ -459,8 +452,7 @@ Namespace Snapshot
             reader.Dispose()
             Dim cipher As New Encryption.TripleDesCipher(password)
             Try
-                Dim val2 As String = cipher.Decrypt(txt)
-                Return val2
+                Return cipher.Decrypt(txt)
             Catch e As CryptographicException
                 Return "EncryptionError"
             End Try
@@ -489,8 +481,6 @@ Namespace Snapshot
                         xpsVisual = ConvertCanvasToVisual(doc, sourcePanel)
                         imageToSave = RenderBitmapSource(xpsVisual, assystWidth, gaugeHeight)
                     End Using
-                    strm.Dispose()
-                    strm.Close()
                 End Using
             Catch ex As Exception
                 ' Any failure leaves imageToSave Nothing, which the tick handler then cannot
@@ -638,9 +628,6 @@ Namespace Snapshot
                     ' Save the image to the stream
                     pngEncoder.Frames.Add(BitmapFrame.Create(imageToSave))
                     pngEncoder.Save(stream)
-                    ' Close and dispose the stream.
-                    stream.Close()
-                    stream.Dispose()
                 End Using
 
             Catch ex As Exception
@@ -687,9 +674,6 @@ Namespace Snapshot
         Private Function ConvertCanvasToVisual(ByVal xpsDoc As XpsDocument, ByVal graphicsCanvas As UIElement) As Visual
             Try
                 ' Convert canvas to visual(UIElement) through XpsDocumentWriter
-                Dim GC As Integer = 0
-                GC = _contentCanvas.Children.Count
-
                 Dim xdw As XpsDocumentWriter = XpsDocument.CreateXpsDocumentWriter(xpsDoc)
                 xdw.Write(graphicsCanvas)
 
