@@ -52,8 +52,6 @@ Namespace Snapshot
         Private RootPath As String
         Private RootPathSnapshot As String
         Private RootPathSettings As String
-        Private gaugeLeft As Double
-        Private gaugeTop As Double
         Private ZoomRatio As Double = 1
         Private PrecisionRatio As Double = 1
         Private Const BarHeight As Double = 44
@@ -255,8 +253,6 @@ Namespace Snapshot
                 PrecisionRatio = MyPrecision / ZoomRatio
 
                 ZoomRatio *= PrecisionRatio
-                gaugeLeft = 0
-                gaugeTop = 0
 
                 Dim ii As Integer
 
@@ -529,9 +525,8 @@ Namespace Snapshot
                         ' force measure / arrange in case these are normally carried out by control's parent in app
                         ' (not in this simple sample)
                         viewbox.Measure(New Size(imageWidth, imageHeight))
-                        ' The visual is arranged at the gauge offset, the bitmap's origin, so it
-                        ' fills the bitmap.
-                        viewbox.Arrange(New Rect(gaugeLeft, gaugeTop, imageWidth, imageHeight))
+                        ' The visual is arranged at the bitmap's origin, so it fills the bitmap.
+                        viewbox.Arrange(New Rect(0, 0, imageWidth, imageHeight))
                         viewbox.UpdateLayout()
                         renderTarget.Render(viewbox)
 
